@@ -1,0 +1,2 @@
+<%@ Control Inherits="UserControl_Menu" %>
+<div class="menu"><a href="../logout.aspx">Sign out</a></div>

@@ -1,0 +1,3 @@
+Public Class UserControl_Menu
+    Inherits System.Web.UI.UserControl
+End Class
