@@ -3,7 +3,7 @@
 <%@ Register Src="UserControl/Footer.ascx" TagName="Footer" TagPrefix="uc" %>
 <!DOCTYPE html>
 <html>
-<head><title>Prefinish Document</title></head>
+<head><meta charset="utf-8" /><title>Prefinish Document</title></head>
 <body>
 <form id="form1" runat="server">
   <uc:Menu ID="menu" runat="server" />
