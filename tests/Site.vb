@@ -38,7 +38,7 @@ Public Module Site
         End Using
     End Function
 
-    ' A saved document of staff 1 in shop 1 for inventory 1 with lines (materialID, amount in its default unit).
+    ' A document of staff 1 in shop 1 for inventory 1, dated today, in that status, with lines (materialID, amount in unit 1).
     Public Function SavedDocument(ByVal status As Integer, ByVal ParamArray lines() As Integer) As Integer
         Exec("INSERT INTO document (ShopID, DocumentTypeID, DocumentNumber, DocumentStatus, DocumentDate, InventoryID, InsertStaffID) VALUES (1, 12, 1, @p0, CURDATE(), 1, 1)", status)
         Dim id As Integer = CInt(Scalar("SELECT MAX(DocumentID) FROM document"))

@@ -3,30 +3,26 @@ Namespace POSInventoryPOROModule
     ' Prefinish documents (type 12): their header, lines, approval and stock moves, for one staff in one inventory.
     Public Class POSInventoryPOROModule
         Private Const PrefinishDocumentTypeID As Integer = 12
-        ' A line's amount in small units, and the line with its unit.
+        ' A line's amount in small units; the lines with their units; those of document @p0 of shop @p1.
         Private Const LineSmallAmount As String = "dd.Amount * u.UnitSmallRatio / u.UnitLargeRatio"
-        Private Const LinesWithUnit As String = " FROM docdetail dd JOIN materialunit u ON u.MaterialID = dd.MaterialID AND u.UnitLargeID = dd.UnitLargeID" &
-            " WHERE dd.DocumentID = @p0 AND dd.ShopID = @p1"
+        Private Const LinesWithUnit As String = " FROM docdetail dd JOIN materialunit u ON u.MaterialID = dd.MaterialID AND u.UnitLargeID = dd.UnitLargeID"
+        Private Const OfDocument As String = " WHERE dd.DocumentID = @p0 AND dd.ShopID = @p1"
         ' The raw materials that a document's lines take by their recipes, against the stock of inventory @p2.
         Private Const RawMaterialNeedSql As String = "SELECT r.MaterialID, m.MaterialCode, m.MaterialName, SUM(" & LineSmallAmount & " * r.SmallAmount) AS TransferAmount," &
-            " COALESCE(MAX(s.SmallAmount), 0) AS CurrentAmount FROM docdetail dd" &
-            " JOIN materialunit u ON u.MaterialID = dd.MaterialID AND u.UnitLargeID = dd.UnitLargeID" &
+            " COALESCE(MAX(s.SmallAmount), 0) AS CurrentAmount" & LinesWithUnit &
             " JOIN prefinishrecipe r ON r.PrefinishMaterialID = dd.MaterialID JOIN materials m ON m.MaterialID = r.MaterialID" &
-            " LEFT JOIN materialstock s ON s.InventoryID = @p2 AND s.MaterialID = r.MaterialID" &
-            " WHERE dd.DocumentID = @p0 AND dd.ShopID = @p1 GROUP BY r.MaterialID, m.MaterialCode, m.MaterialName"
+            " LEFT JOIN materialstock s ON s.InventoryID = @p2 AND s.MaterialID = r.MaterialID" & OfDocument & " GROUP BY r.MaterialID, m.MaterialCode, m.MaterialName"
 
         Private ReadOnly db As CDBUtil
         Private ReadOnly cnn As MySqlConnection
         Private ReadOnly staffID As Integer
         Private ReadOnly invID As Integer
-        Private ReadOnly langID As Integer
 
         Public Sub New(ByVal db As CDBUtil, ByVal cnn As MySqlConnection, ByVal staffID As Integer, ByVal invID As Integer, ByVal langID As Integer)
             Me.db = db
             Me.cnn = cnn
             Me.staffID = staffID
             Me.invID = invID
-            Me.langID = langID
         End Sub
 
 #Region "Permissions and document type"
@@ -116,7 +112,7 @@ Namespace POSInventoryPOROModule
             If Not IsDBNull(row("DueDate")) Then doc.DueDate = row("DueDate")
             Dim order As New Document_Data With {.DocumentID = documentID, .DocumentShopID = documentShopID, .DocumentStatus = doc.DocumentStatus}
             For Each line As DataRow In db.List("SELECT dd.DocDetailID, dd.MaterialID, m.MaterialCode, m.MaterialName, dd.OrderAmount, dd.Amount, dd.UnitLargeID, u.UnitLargeName" &
-                    LinesWithUnit.Replace(" WHERE", " JOIN materials m ON m.MaterialID = dd.MaterialID WHERE") & " ORDER BY dd.DocDetailID", cnn, documentID, documentShopID).Rows
+                    LinesWithUnit & " JOIN materials m ON m.MaterialID = dd.MaterialID" & OfDocument & " ORDER BY dd.DocDetailID", cnn, documentID, documentShopID).Rows
                 doc.DocDetailList.Add(Detail(line, "Amount"))
                 order.DocDetailList.Add(Detail(line, "OrderAmount"))
             Next
@@ -290,7 +286,7 @@ Namespace POSInventoryPOROModule
                                      db.Execute("INSERT INTO documentstockmove (DocumentID, ShopID, InventoryID, MaterialID, SmallAmount) SELECT @p0, @p1, @p2, MaterialID, -TransferAmount FROM (" &
                                          RawMaterialNeedSql & ") needs", cnn, doc.DocumentID, doc.DocumentShopID, doc.DocumentInventoryID)
                                      db.Execute("INSERT INTO documentstockmove (DocumentID, ShopID, InventoryID, MaterialID, SmallAmount) SELECT @p0, @p1, @p2, dd.MaterialID, SUM(" &
-                                         LineSmallAmount & ")" & LinesWithUnit & " GROUP BY dd.MaterialID", cnn, doc.DocumentID, doc.DocumentShopID, goodsInventoryID)
+                                         LineSmallAmount & ")" & LinesWithUnit & OfDocument & " GROUP BY dd.MaterialID", cnn, doc.DocumentID, doc.DocumentShopID, goodsInventoryID)
                                      ApplyStockMoves(doc, 1)
                                  End Sub, resultText) AndAlso Reload(data, resultText)
         End Function
