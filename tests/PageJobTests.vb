@@ -188,6 +188,7 @@ Public Class PageJobTests
     Public Sub ChangeInventory_RefillsTheTransferToList()
         Dim b As Browser = New Browser().Page("").PostBack("btnCreateDocument").PostBack("ddlInv", "ddlInv", "2")
         Assert.Equal({"0", "1", "3"}, b.Options("ddlToInv"))
+        Assert.Contains(">No transfer to another inventory</option>", b.Html)
     End Sub
 
     <Fact>

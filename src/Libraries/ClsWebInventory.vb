@@ -93,8 +93,9 @@ Namespace ClsWebInventory
     Public Class Documents
 
         ' The button disables itself when clicked; its postback script still runs after this.
+        ' View state keeps the attribute across postbacks, so the text is put in once.
         Public Shared Sub ClickOnceButton(ByVal page As Page, ByVal button As HtmlButton)
-            button.Attributes("onclick") = "this.disabled=true;" & button.Attributes("onclick")
+            If InStr(button.Attributes("onclick"), "this.disabled=true;") = 0 Then button.Attributes("onclick") = "this.disabled=true;" & button.Attributes("onclick")
         End Sub
 
         Public Shared Function Status(ByVal langID As Integer) As List(Of ListItem_Data)
