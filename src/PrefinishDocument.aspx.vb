@@ -1411,8 +1411,16 @@ Public Class Inventory_PrefinishDocument
         Dim DocumentDate, DueDate As Date
         Dim transferToInvID As Integer
 
+        If Me.RdoDocs_DdlDay.SelectedValue > Date.DaysInMonth(Me.RdoDocs_DdlYear.SelectedValue, Me.RdoDocs_DdlMonth.SelectedValue) Then
+            resultText = "The document date does not exist."
+            Return False
+        End If
         DocumentDate = New Date(Me.RdoDocs_DdlYear.SelectedValue, Me.RdoDocs_DdlMonth.SelectedValue, Me.RdoDocs_DdlDay.SelectedValue)
         If (Me.RdoDues_DdlDay.SelectedValue > -1 And Me.RdoDues_DdlMonth.SelectedValue > -1 And Me.RdoDues_DdlYear.SelectedValue > -1) Then
+            If Me.RdoDues_DdlDay.SelectedValue > Date.DaysInMonth(Me.RdoDues_DdlYear.SelectedValue, Me.RdoDues_DdlMonth.SelectedValue) Then
+                resultText = "The due date does not exist."
+                Return False
+            End If
             DueDate = New Date(Me.RdoDues_DdlYear.SelectedValue, Me.RdoDues_DdlMonth.SelectedValue, Me.RdoDues_DdlDay.SelectedValue)
         Else
             DueDate = Nothing
@@ -1426,7 +1434,7 @@ Public Class Inventory_PrefinishDocument
             transferToInvID = ddlToInv.SelectedValue
         End If
 
-        If objInv.PrefinishDocument_SaveDocumentDataIntoDB(docData, ddlInv.SelectedValue, transferToInvID, DocumentDate, note, dotID, resultText) Then
+        If objInv.PrefinishDocument_SaveDocumentDataIntoDB(docData, ddlInv.SelectedValue, transferToInvID, DocumentDate, DueDate, note, dotID, resultText) Then
             Me.hdfDocumentID.Value = docData.PrefinishDocument.DocumentID
             Me.hdfDocumentShopID.Value = docData.PrefinishDocument.DocumentShopID
             Return True
@@ -1681,7 +1689,7 @@ Public Class Inventory_PrefinishDocument
             End If
 
         Catch ex As Exception
-
+            Me.msgResponse.Text = ex.Message
         End Try
     End Sub
 
@@ -1739,7 +1747,7 @@ Public Class Inventory_PrefinishDocument
                     End If
                 Else
                     If allowTranferLessZero = 2 Then
-                        If ApproveDocument(docData, resultText) = False Then
+                        If SaveDocument(resultText) = False OrElse ApproveDocument(docData, resultText) = False Then
                             Me.msgResponse.Text = resultText
                             CheckForWorkingDocument(staffID, resultText, docData)
                         Else
@@ -1794,7 +1802,6 @@ Public Class Inventory_PrefinishDocument
         Else
 
             ReDim arrList(-1)
-            ReDim Preserve arrList(arrList.Length)
 
         End If
 

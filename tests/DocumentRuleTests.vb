@@ -30,15 +30,15 @@ Public Class DocumentRuleTests
         For Each shopAndNumber As Integer() In {({1, 1}), ({1, 2}), ({2, 1})}
             data = New PrefinishDocument_Data
             Assert.True(Documents(shopAndNumber(0)).PrefinishDocument_NewDocument(1, Today, 0, 0, data, text))
-            Assert.True(Documents().PrefinishDocument_SaveDocumentDataIntoDB(data, 1, 0, Today, "", "", text))
+            Assert.True(Documents().PrefinishDocument_SaveDocumentDataIntoDB(data, 1, 0, Today, Nothing, "", "", text))
             Assert.Equal(shopAndNumber(1), data.PrefinishDocument.DocumentNumber)
         Next
-        Assert.True(Documents().PrefinishDocument_SaveDocumentDataIntoDB(data, 1, 3, Today, "", "", text))
+        Assert.True(Documents().PrefinishDocument_SaveDocumentDataIntoDB(data, 1, 3, Today, Nothing, "", "", text))
         Assert.Equal(1, data.PrefinishDocument.DocumentNumber)
         Assert.Equal(3, data.PrefinishDocument.DocumentToInventoryID)
 
         Assert.True(Documents().PrefinishDocument_CancelDocument(data, 1, text))
-        Assert.False(Documents().PrefinishDocument_SaveDocumentDataIntoDB(data, 1, 0, Today, "", "", text))
+        Assert.False(Documents().PrefinishDocument_SaveDocumentDataIntoDB(data, 1, 0, Today, Nothing, "", "", text))
         Assert.False(Documents().PrefinishDocument_CancelDocument(data, 1, text))
         Assert.Equal(99, data.PrefinishDocument.DocumentStatus)
     End Sub

@@ -33,8 +33,10 @@ Public Class PageJobTests
         Assert.Equal("1", b.Query("Action"))
         Assert.Equal("Working", b.Text("lbDocumentStatus"))
         Assert.Equal(0, Scalar("SELECT DocumentStatus FROM document WHERE DocumentID = @p0", b.Query("DocumentID")))
+        b.PostBack("btnSave", "RdoDocs_DdlDay", "31", "RdoDocs_DdlMonth", "4")
+        Assert.Equal("The document date does not exist.", b.Text("msgResponse"))
 
-        b.PostBack("btnSave", "ddlToInv", "2", "RdoDocs_DdlDay", "1", "txtInvoice", "INV-7", "txtNote", "for lunch")
+        b.PostBack("btnCreateDocument").PostBack("btnSave", "ddlToInv", "2", "RdoDocs_DdlDay", "1", "txtInvoice", "INV-7", "txtNote", "for lunch")
         Assert.Equal("2", b.Query("Action"))
         Assert.Equal("Saved", b.Text("lbDocumentStatus"))
         Assert.Equal("1", b.Text("lbDocumentNumber"))
@@ -42,6 +44,8 @@ Public Class PageJobTests
         Assert.Equal("1", b.Selected("RdoDocs_DdlDay"))
         Assert.Equal("INV-7", b.Text("txtInvoice"))
         Assert.Equal("for lunch", b.Text("txtNote").Trim())
+        b.PostBack("btnSave", "RdoDues_DdlDay", "30", "RdoDues_DdlMonth", "2", "RdoDues_DdlYear", Today.Year.ToString)
+        Assert.Equal("The due date does not exist.", b.Text("msgResponse"))
     End Sub
 
     <Fact>

@@ -150,7 +150,7 @@ Namespace POSInventoryPOROModule
         End Function
 
         ' Saves the header of a working or saved document, which is then saved (status 1); the first save numbers it.
-        Public Function PrefinishDocument_SaveDocumentDataIntoDB(ByVal data As PrefinishDocument_Data, ByVal inventoryID As Integer, ByVal toInventoryID As Integer, ByVal documentDate As Date, ByVal note As String, ByVal refNumber As String, ByRef resultText As String) As Boolean
+        Public Function PrefinishDocument_SaveDocumentDataIntoDB(ByVal data As PrefinishDocument_Data, ByVal inventoryID As Integer, ByVal toInventoryID As Integer, ByVal documentDate As Date, ByVal dueDate As Date, ByVal note As String, ByVal refNumber As String, ByRef resultText As String) As Boolean
             Dim doc As Document_Data = data.PrefinishDocument
             If Not IsOpen(doc, resultText) Then Return False
             Dim number As Integer = doc.DocumentNumber
@@ -158,8 +158,8 @@ Namespace POSInventoryPOROModule
                 number = db.List("SELECT COALESCE(MAX(DocumentNumber), 0) + 1 FROM document WHERE DocumentTypeID = @p0 AND ShopID = @p1", cnn, PrefinishDocumentTypeID, doc.DocumentShopID).Rows(0)(0)
             End If
             db.Execute("UPDATE document SET InventoryID = @p0, ToInventoryID = @p1, DocumentDate = @p2, DocumentNote = @p3, DocumentRefNumber = @p4, UpdateStaffID = @p5," &
-                " DocumentNumber = @p6, DocumentStatus = 1 WHERE DocumentID = @p7 AND ShopID = @p8",
-                cnn, inventoryID, toInventoryID, documentDate.Date, note, refNumber, staffID, number, doc.DocumentID, doc.DocumentShopID)
+                " DocumentNumber = @p6, DocumentStatus = 1, DueDate = @p9 WHERE DocumentID = @p7 AND ShopID = @p8",
+                cnn, inventoryID, toInventoryID, documentDate.Date, note, refNumber, staffID, number, doc.DocumentID, doc.DocumentShopID, If(dueDate = Nothing, DBNull.Value, CObj(dueDate.Date)))
             Return Reload(data, resultText)
         End Function
 
