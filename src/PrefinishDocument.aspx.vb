@@ -333,10 +333,10 @@ Public Class Inventory_PrefinishDocument
 
     Private Sub InitialDocumentFormFromDocumentTypeProperty()
         ' set button
-        If objInv.HasTemplateForThisDocumentType(12) = False Then
+        If objInv.HasTemplateForThisDocumentType(DocumentTypeID) = False Then
             btnCreateDocumentFromTemplate.Style.Add("display", "none")
         End If
-        docTypeProperty = objInv.GetDocumentTypePropertyData(12)
+        docTypeProperty = objInv.GetDocumentTypePropertyData(DocumentTypeID)
         If docTypeProperty.NewDocumentOnlyFromTemplate Then
             btnCreateDocument.Style.Add("display", "none")
         End If
