@@ -783,7 +783,7 @@ Public Class Inventory_PrefinishDocument
                 For row = 0 To xDateList.Count - 1
                     item = New ListItem
                     item.Text = xDateList.Item(row).Text
-                    item.Value = CInt(xDateList.Item(row).Value)
+                    item.Value = xDateList.Item(row).Value
                     Me.RdoDocs_DdlYear.Items.Add(item)
 
                 Next
@@ -792,7 +792,7 @@ Public Class Inventory_PrefinishDocument
                     If selYear = xDateList.Item(row).Value Then
                         item = New ListItem
                         item.Text = xDateList.Item(row).Text
-                        item.Value = CInt(xDateList.Item(row).Value)
+                        item.Value = xDateList.Item(row).Value
                         Me.RdoDocs_DdlYear.Items.Add(item)
                         Exit For
                     End If
@@ -814,7 +814,7 @@ Public Class Inventory_PrefinishDocument
             For row = 0 To xDateList.Count - 1
                 item = New ListItem
                 item.Text = xDateList.Item(row).Text
-                item.Value = CInt(xDateList.Item(row).Value)
+                item.Value = xDateList.Item(row).Value
                 Me.RdoDues_DdlYear.Items.Add(item)
             Next
         End If
@@ -834,7 +834,7 @@ Public Class Inventory_PrefinishDocument
                 For row = 0 To xDateList.Count - 1
                     item = New ListItem
                     item.Text = xDateList.Item(row).Text
-                    item.Value = CInt(xDateList.Item(row).Value)
+                    item.Value = xDateList.Item(row).Value
                     Me.RdoDocs_DdlMonth.Items.Add(item)
                 Next
             Else
@@ -842,7 +842,7 @@ Public Class Inventory_PrefinishDocument
                     If selMonth = xDateList.Item(row).Value Then
                         item = New ListItem
                         item.Text = xDateList.Item(row).Text
-                        item.Value = CInt(xDateList.Item(row).Value)
+                        item.Value = xDateList.Item(row).Value
                         Me.RdoDocs_DdlMonth.Items.Add(item)
                         Exit For
                     End If
@@ -865,7 +865,7 @@ Public Class Inventory_PrefinishDocument
             For row = 0 To xDateList.Count - 1
                 item = New ListItem
                 item.Text = xDateList.Item(row).Text
-                item.Value = CInt(xDateList.Item(row).Value)
+                item.Value = xDateList.Item(row).Value
                 Me.RdoDues_DdlMonth.Items.Add(item)
             Next
         End If
@@ -885,7 +885,7 @@ Public Class Inventory_PrefinishDocument
                 For row = 0 To xDateList.Count - 1
                     item = New ListItem
                     item.Text = xDateList.Item(row).Text
-                    item.Value = CInt(xDateList.Item(row).Value)
+                    item.Value = xDateList.Item(row).Value
                     Me.RdoDocs_DdlDay.Items.Add(item)
                 Next
             Else
@@ -893,7 +893,7 @@ Public Class Inventory_PrefinishDocument
                     If selDay = xDateList.Item(row).Value Then
                         item = New ListItem
                         item.Text = xDateList.Item(row).Text
-                        item.Value = CInt(xDateList.Item(row).Value)
+                        item.Value = xDateList.Item(row).Value
                         Me.RdoDocs_DdlDay.Items.Add(item)
                         Exit For
                     End If
@@ -917,7 +917,7 @@ Public Class Inventory_PrefinishDocument
             For row = 0 To xDateList.Count - 1
                 item = New ListItem
                 item.Text = xDateList.Item(row).Text
-                item.Value = CInt(xDateList.Item(row).Value)
+                item.Value = xDateList.Item(row).Value
                 Me.RdoDues_DdlDay.Items.Add(item)
             Next
         End If
@@ -933,7 +933,7 @@ Public Class Inventory_PrefinishDocument
             If ddlInv.Items.Count = 0 Then
                 For invRow = 0 To xInvList.Count - 1
                     ddlInv.Items.Insert(invRow, xInvList(invRow).InventoryName)
-                    ddlInv.Items.Item(invRow).Value = CInt(xInvList(invRow).InventoryID)
+                    ddlInv.Items.Item(invRow).Value = xInvList(invRow).InventoryID
                 Next
             End If
         Else
@@ -942,7 +942,7 @@ Public Class Inventory_PrefinishDocument
             If ddlInv.Items.Count = 0 Then
                 For invRow = 0 To xShopList.Count - 1
                     ddlInv.Items.Insert(invRow, xShopList(invRow).ProductLevelName)
-                    ddlInv.Items.Item(invRow).Value = CInt(xShopList(invRow).ProductLevelID)
+                    ddlInv.Items.Item(invRow).Value = xShopList(invRow).ProductLevelID
                 Next
             End If
         End If
@@ -961,7 +961,7 @@ Public Class Inventory_PrefinishDocument
             If ddlInv.Items.Count = 0 Then
                 For invRow = 0 To xInvList.Count - 1
                     ddlInv.Items.Insert(invRow, xInvList(invRow).InventoryName)
-                    ddlInv.Items.Item(invRow).Value = CInt(xInvList(invRow).InventoryID)
+                    ddlInv.Items.Item(invRow).Value = xInvList(invRow).InventoryID
                 Next
             End If
         Else
@@ -971,7 +971,7 @@ Public Class Inventory_PrefinishDocument
             If ddlInv.Items.Count = 0 Then
                 For invRow = 0 To xShopList.Count - 1
                     ddlInv.Items.Insert(invRow, xShopList(invRow).ProductLevelName)
-                    ddlInv.Items.Item(invRow).Value = CInt(xShopList(invRow).ProductLevelID)
+                    ddlInv.Items.Item(invRow).Value = xShopList(invRow).ProductLevelID
                 Next
             End If
         End If
@@ -991,14 +991,14 @@ Public Class Inventory_PrefinishDocument
         Dim item As ListItem
         item = New ListItem
         item.Text = InventoryUtil.GetLangText(ListLangData, 15, "ไม่มีการโอนไปคลังอื่น")
-        item.Value = CInt(0)
+        item.Value = 0
         ddlToInv.Items.Add(item)
         objInv.ListInventoryViewForSelectInventory(fromInvID, DocumentTypeID, xInvList, "")
         If xInvList.Count > 0 Then
             For invRow = 0 To xInvList.Count - 1
                 item = New ListItem
                 item.Text = xInvList.Item(invRow).InventoryName
-                item.Value = CInt(xInvList.Item(invRow).InventoryID)
+                item.Value = xInvList.Item(invRow).InventoryID
                 ddlToInv.Items.Add(item)
             Next
         Else
@@ -1006,7 +1006,7 @@ Public Class Inventory_PrefinishDocument
             For invRow = 0 To xShopList.Count - 1
                 item = New ListItem
                 item.Text = xShopList.Item(invRow).ProductLevelName
-                item.Value = CInt(xShopList.Item(invRow).ProductLevelID)
+                item.Value = xShopList.Item(invRow).ProductLevelID
                 ddlToInv.Items.Add(item)
             Next
         End If
@@ -1143,7 +1143,7 @@ Public Class Inventory_PrefinishDocument
             End If
 
             If dataPrice.Rows.Count = 0 Then
-                standardPARSmallAmount = CDec(0)
+                standardPARSmallAmount = Decimal.Zero
             Else
                 standardPARSmallAmount = CDec(dataPrice.Rows(0)("PARSmallAmount"))
             End If
