@@ -139,17 +139,6 @@ Public Class Inventory_PrefinishDocument
         VAT = 6
     End Enum
 
-    Protected ReadOnly Property Profile() As System.Web.Profile.DefaultProfile
-        Get
-            Return Context.Profile
-        End Get
-    End Property
-    Protected ReadOnly Property ApplicationInstance() As System.Web.HttpApplication
-        Get
-            Return Context.ApplicationInstance
-        End Get
-    End Property
-
     Protected Sub Page_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
         'get period from webconfig
         If (IsNumeric(System.Configuration.ConfigurationManager.AppSettings("StartYearInCombo"))) Then
@@ -416,9 +405,6 @@ Public Class Inventory_PrefinishDocument
     End Sub
 
     Sub ShowReport(ByVal objDocData As POSInventoryPOROModule.PrefinishDocument_Data, ByVal actionBy As FocusControl)
-        Dim tableForShowDetail As String = ""
-        Dim tableFotter As String = ""
-        Dim productNameInBill As String = ""
         Dim noColumn As Integer = 0
         Dim haspacket As Integer = 0
 
@@ -570,9 +556,6 @@ Public Class Inventory_PrefinishDocument
                     hdfIndexList.Value = rowAmount
                 Else
 
-                    If objDocData.PrefinishDocument.DocumentStatus = 1 Then
-                    End If
-
                     If noColumn > -1 Then
                         If haspacket = 0 Then
                             sb.Append("<tr class=""row1""" & strBrush & ">")
@@ -687,7 +670,6 @@ Public Class Inventory_PrefinishDocument
             Select Case actionBy
                 Case FocusControl.Amount
                     Me.ddlUnit.Focus()
-                    Exit Select
                 Case FocusControl.Unit
                     If Request.QueryString("Action") Is Nothing = False Then
                         If Request.QueryString("Action") = 2 Then
@@ -696,7 +678,6 @@ Public Class Inventory_PrefinishDocument
                             Me.btnSaveMaterial.Focus()
                         End If
                     End If
-                    Exit Select
                 Case FocusControl.Initail
                     If Me.txtOrderPrefinishAmount.Visible Then
                         If Me.txtOrderPrefinishAmount.Text = "" Then
@@ -707,8 +688,6 @@ Public Class Inventory_PrefinishDocument
                     Else
                         Me.txtAmount.Focus()
                     End If
-
-                    Exit Select
             End Select
         Else
             If Not (Request.QueryString("selMaterial") Is Nothing) And actionBy = FocusControl.Initail Then ' สำหรับการคีย์ข้อมูลปกติ
@@ -742,7 +721,6 @@ Public Class Inventory_PrefinishDocument
                 Select Case actionBy
                     Case FocusControl.Amount
                         Me.ddlUnit.Focus()
-                        Exit Select
                     Case FocusControl.Unit
                         If Request.QueryString("Action") Is Nothing = False Then
                             If Request.QueryString("Action") = 2 Then
@@ -751,7 +729,6 @@ Public Class Inventory_PrefinishDocument
                                 Me.btnSaveMaterial.Focus()
                             End If
                         End If
-                        Exit Select
                     Case FocusControl.Initail
                         If Me.txtOrderPrefinishAmount.Visible Then
                             If Me.txtOrderPrefinishAmount.Text = "" Then
@@ -762,8 +739,6 @@ Public Class Inventory_PrefinishDocument
                         Else
                             Me.txtAmount.Focus()
                         End If
-
-                        Exit Select
                 End Select
             End If
         End If
@@ -1124,12 +1099,10 @@ Public Class Inventory_PrefinishDocument
         Dim row As Integer
         Dim item As ListItem
         Dim lst As New List(Of MaterialUnitForDocDetail_Data)
-        Dim tempText As String = ""
         Dim dataPrice As DataTable
         Dim standardPARSmallAmount As Decimal
         Dim standardAmount As Decimal = 0
         Dim selectedUnitID As Integer = 0
-        Dim price As Decimal = 0
 
         ddlUnit.Items.Clear()
 
@@ -1158,7 +1131,6 @@ Public Class Inventory_PrefinishDocument
                 If selUnitID > -1 Then
                     If lst(row).UnitLargeID = selUnitID Then
                         selectedUnitID = lst(row).UnitLargeID
-                        price = lst(row).DefaultPrice
 
                         If docData.HasOrderAmountPrefinishDocument Then
                             If lst(row).UnitSmallRatio > Decimal.Zero Then
@@ -1171,7 +1143,6 @@ Public Class Inventory_PrefinishDocument
                 Else
                     If lst(row).IsDefault Then
                         selectedUnitID = lst(row).UnitLargeID
-                        price = lst(row).DefaultPrice
 
                         If docData.HasOrderAmountPrefinishDocument Then
                             If lst(row).UnitSmallRatio > Decimal.Zero Then
@@ -1209,9 +1180,7 @@ Public Class Inventory_PrefinishDocument
     End Sub
 
     Private Function GetUnitValueFromMaterialUnitForDocDetail(ByVal materialUnitForDocDetail As List(Of MaterialUnitForDocDetail_Data), ByVal index As Integer, ByVal strCurrentStockAmount As String) As String
-        Dim strUnit As String = materialUnitForDocDetail(index).UnitLargeID & "|" & strCurrentStockAmount
-
-        Return strUnit
+        Return materialUnitForDocDetail(index).UnitLargeID & "|" & strCurrentStockAmount
     End Function
 
 
@@ -1484,8 +1453,6 @@ Public Class Inventory_PrefinishDocument
         Else
             If docData.PrefinishDocument.DocumentDate = newDocumentDate Then
                 newDocumentDate = docData.PrefinishDocument.DocumentDate
-            Else
-                newDocumentDate = newDocumentDate
             End If
             Return True
         End If
@@ -1644,16 +1611,10 @@ Public Class Inventory_PrefinishDocument
     Protected Sub btnSaveMaterial_ServerClick(ByVal sender As Object, ByVal e As EventArgs) Handles btnSaveMaterial.ServerClick
         Dim resultText As String
         Dim amount As Decimal
-        Dim price As Decimal
-        Dim discount As Decimal
-        Dim vat As Decimal
         Dim orderPrefinishAmount As Decimal
 
         Try
             resultText = ""
-            vat = 0
-            price = 0
-            discount = 0
 
             If IsNumeric(txtAmount.Text) Then
                 amount = CDec(txtAmount.Text)
@@ -1775,15 +1736,13 @@ Public Class Inventory_PrefinishDocument
         Dim resultText As String = ""
 
         chked = Request.Form("chk")
-        Dim checkbox As String = ""
 
         If chked <> "" Then
-            checkbox = chked
-            If checkbox.IndexOf(",") >= 0 Then
+            If chked.IndexOf(",") >= 0 Then
                 Dim vValues() As String
                 Dim i As Integer
 
-                vValues = checkbox.Split(",")
+                vValues = chked.Split(",")
                 ReDim arrList(-1)
 
                 For i = 0 To vValues.Length - 1
@@ -1791,12 +1750,9 @@ Public Class Inventory_PrefinishDocument
                     arrList(arrList.Length - 1) = CInt(vValues(i))
                 Next
             Else
-                Dim vValues As String
-
-                vValues = checkbox
                 ReDim arrList(-1)
                 ReDim Preserve arrList(arrList.Length)
-                arrList(arrList.Length - 1) = CInt(vValues)
+                arrList(arrList.Length - 1) = CInt(chked)
 
             End If
         Else
@@ -1845,7 +1801,6 @@ Public Class Inventory_PrefinishDocument
 
     Protected Sub btnPrint_ServerClick(ByVal sender As Object, ByVal e As EventArgs) Handles btnPrint.ServerClick
         Dim script As String = ""
-        Dim type As Integer = 1
 
         script = "window.open('Report/CRReportTransferDocument.aspx?viewRPT=1&DocumentID=" & Me.hdfDocumentID.Value & "&DocumentShopID=" & Me.hdfDocumentShopID.Value & "&selInvID=" & Me.ddlInv.SelectedValue & pms_url & "','_blank','location=1,status=1,scrollbars=1,width=980,height=600')"
         Page.ClientScript.RegisterStartupScript(Me.GetType(), "KEY", script, True)
