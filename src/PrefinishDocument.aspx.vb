@@ -406,15 +406,15 @@ Public Class Inventory_PrefinishDocument
 
     Sub ShowReport(ByVal objDocData As POSInventoryPOROModule.PrefinishDocument_Data, ByVal actionBy As FocusControl)
         Dim noColumn As Integer = 0
-        Dim haspacket As Integer = 0
+        Dim lastRowClass As Integer = 0
 
         Dim checkIsEditDocDetail As Boolean = False
         Dim sb As System.Text.StringBuilder
         Dim sbdat As System.Text.StringBuilder
         Dim sbft As System.Text.StringBuilder
         Dim strBrush As String = ""
-        Dim tempRowIndex As Integer = 0
-        Dim rowAmount As Integer
+        Dim editDocDetailID As Integer = 0
+        Dim row As Integer
         Dim respone As String = ""
 
         Dim materialCode As String = ""
@@ -431,10 +431,10 @@ Public Class Inventory_PrefinishDocument
             Dim lst As List(Of ListItem_Data)
             lst = Documents.Status(langID)
             If lst.Count > 0 Then
-                For rowAmount = 0 To lst.Count - 1
+                For row = 0 To lst.Count - 1
 
-                    If lst(rowAmount).Value = objDocData.PrefinishDocument.DocumentStatus Then
-                        lbDocumentStatus.Text = lst(rowAmount).Text
+                    If lst(row).Value = objDocData.PrefinishDocument.DocumentStatus Then
+                        lbDocumentStatus.Text = lst(row).Text
                         Exit For
                     End If
 
@@ -525,90 +525,90 @@ Public Class Inventory_PrefinishDocument
         If objDocData.PrefinishDocument.DocDetailList.Count > 0 Then
             If Request.QueryString("selMaterial") Is Nothing = False Then
                 If actionBy = FocusControl.Initail Then
-                    tempRowIndex = -1
+                    editDocDetailID = -1
                 Else
                     If Request.QueryString("ModeEdit") Is Nothing = False Then
-                        tempRowIndex = CInt(Request.QueryString("DocDetailID"))
+                        editDocDetailID = CInt(Request.QueryString("DocDetailID"))
                     End If
                 End If
             Else
                 If Request.QueryString("ModeEdit") Is Nothing = False Then
-                    tempRowIndex = CInt(Request.QueryString("DocDetailID"))
+                    editDocDetailID = CInt(Request.QueryString("DocDetailID"))
                 End If
             End If
 
 
-            For rowAmount = 0 To objDocData.PrefinishDocument.DocDetailList.Count - 1
+            For row = 0 To objDocData.PrefinishDocument.DocDetailList.Count - 1
 
-                If tempRowIndex = objDocData.PrefinishDocument.DocDetailList(rowAmount).DocDetailID Then
+                If editDocDetailID = objDocData.PrefinishDocument.DocDetailList(row).DocDetailID Then
                     checkIsEditDocDetail = True
-                    materialCode = objDocData.PrefinishDocument.DocDetailList(rowAmount).MaterialCode
-                    unitID = objDocData.PrefinishDocument.DocDetailList(rowAmount).UnitID
-                    amount = objDocData.PrefinishDocument.DocDetailList(rowAmount).Amount
+                    materialCode = objDocData.PrefinishDocument.DocDetailList(row).MaterialCode
+                    unitID = objDocData.PrefinishDocument.DocDetailList(row).UnitID
+                    amount = objDocData.PrefinishDocument.DocDetailList(row).Amount
 
                     If objDocData.HasOrderAmountPrefinishDocument Then
-                        orderPrefinishAmount = objDocData.OrderAmountForPrefinishDocument.DocDetailList(rowAmount).Amount
+                        orderPrefinishAmount = objDocData.OrderAmountForPrefinishDocument.DocDetailList(row).Amount
                     Else
                         orderPrefinishAmount = amount
                     End If
 
                     noColumn = -1
-                    hdfIndexList.Value = rowAmount
+                    hdfIndexList.Value = row
                 Else
 
                     If noColumn > -1 Then
-                        If haspacket = 0 Then
+                        If lastRowClass = 0 Then
                             sb.Append("<tr class=""row1""" & strBrush & ">")
-                            haspacket = 1
+                            lastRowClass = 1
                         Else
                             sb.Append("<tr class=""row0""" & strBrush & ">")
-                            haspacket = 0
+                            lastRowClass = 0
                         End If
-                        sb.Append("<td style=""text-align:center;"">" & rowAmount + 1 & "</td>")
-                        sb.Append("<td style=""text-align:center;""><input type=""checkbox"" id=""cb" & rowAmount & """ class=""chks_12"" name=""chk"" value=""" & objDocData.PrefinishDocument.DocDetailList(rowAmount).DocDetailID & """></td>")
+                        sb.Append("<td style=""text-align:center;"">" & row + 1 & "</td>")
+                        sb.Append("<td style=""text-align:center;""><input type=""checkbox"" id=""cb" & row & """ class=""chks_12"" name=""chk"" value=""" & objDocData.PrefinishDocument.DocDetailList(row).DocDetailID & """></td>")
                         If objDocData.PrefinishDocument.DocumentStatus = 1 Then
-                            sb.Append("<td style=""text-align:left;""><a href=""PrefinishDocument.aspx?Action=3&ModeEdit=1&DocDetailID=" & objDocData.PrefinishDocument.DocDetailList(rowAmount).DocDetailID & "&DocumentID=" & Me.hdfDocumentID.Value & "&DocumentShopID=" & Me.hdfDocumentShopID.Value & pms_url & """>" & objDocData.PrefinishDocument.DocDetailList(rowAmount).MaterialCode & "</a></td>")
+                            sb.Append("<td style=""text-align:left;""><a href=""PrefinishDocument.aspx?Action=3&ModeEdit=1&DocDetailID=" & objDocData.PrefinishDocument.DocDetailList(row).DocDetailID & "&DocumentID=" & Me.hdfDocumentID.Value & "&DocumentShopID=" & Me.hdfDocumentShopID.Value & pms_url & """>" & objDocData.PrefinishDocument.DocDetailList(row).MaterialCode & "</a></td>")
                         Else
-                            sb.Append("<td style=""text-align:left;"">" & objDocData.PrefinishDocument.DocDetailList(rowAmount).MaterialCode & "</td>")
+                            sb.Append("<td style=""text-align:left;"">" & objDocData.PrefinishDocument.DocDetailList(row).MaterialCode & "</td>")
                         End If
 
 
-                        sb.Append(" <td style=""text-align:left;"">" & objDocData.PrefinishDocument.DocDetailList(rowAmount).MaterialName & "</td>")
+                        sb.Append(" <td style=""text-align:left;"">" & objDocData.PrefinishDocument.DocDetailList(row).MaterialName & "</td>")
                         If objDocData.HasOrderAmountPrefinishDocument Then
-                            sb.Append("<td style=""text-align:center;"">" & objDocData.OrderAmountForPrefinishDocument.DocDetailList(rowAmount).Amount.ToString(formatObject.MaterialQtyFormat, InvC) & "</td>")
+                            sb.Append("<td style=""text-align:center;"">" & objDocData.OrderAmountForPrefinishDocument.DocDetailList(row).Amount.ToString(formatObject.MaterialQtyFormat, InvC) & "</td>")
                         Else
-                            sb.Append("<td style=""text-align:center;"">" & objDocData.PrefinishDocument.DocDetailList(rowAmount).Amount.ToString(formatObject.MaterialQtyFormat, InvC) & "</td>")
+                            sb.Append("<td style=""text-align:center;"">" & objDocData.PrefinishDocument.DocDetailList(row).Amount.ToString(formatObject.MaterialQtyFormat, InvC) & "</td>")
                         End If
-                        sb.Append("<td style=""text-align:center;"">" & objDocData.PrefinishDocument.DocDetailList(rowAmount).Amount.ToString(formatObject.MaterialQtyFormat, InvC) & "</td>")
-                        sb.Append("<td style=""text-align:left;"">" & objDocData.PrefinishDocument.DocDetailList(rowAmount).UnitName & "</td>")
+                        sb.Append("<td style=""text-align:center;"">" & objDocData.PrefinishDocument.DocDetailList(row).Amount.ToString(formatObject.MaterialQtyFormat, InvC) & "</td>")
+                        sb.Append("<td style=""text-align:left;"">" & objDocData.PrefinishDocument.DocDetailList(row).UnitName & "</td>")
                         sb.Append("<td></td>")
                         sb.Append("</tr>")
                     Else
-                        If haspacket = 0 Then
+                        If lastRowClass = 0 Then
                             sbdat.Append("<tr class=""row1""" & strBrush & ">")
-                            haspacket = 1
+                            lastRowClass = 1
                         Else
                             sbdat.Append("<tr class=""row0""" & strBrush & ">")
-                            haspacket = 0
+                            lastRowClass = 0
                         End If
-                        sbdat.Append("<td style=""text-align:center;"">" & rowAmount + 1 & "</td>")
-                        sbdat.Append("<td style=""text-align:center;""><input type=""checkbox"" id=""cb" & rowAmount & """ class=""chks_12"" name=""chk"" value=""" & objDocData.PrefinishDocument.DocDetailList(rowAmount).DocDetailID & """></td>")
+                        sbdat.Append("<td style=""text-align:center;"">" & row + 1 & "</td>")
+                        sbdat.Append("<td style=""text-align:center;""><input type=""checkbox"" id=""cb" & row & """ class=""chks_12"" name=""chk"" value=""" & objDocData.PrefinishDocument.DocDetailList(row).DocDetailID & """></td>")
                         If objDocData.PrefinishDocument.DocumentStatus = 1 Then
-                            sbdat.Append("<td style=""text-align:left;""><a href=""PrefinishDocument.aspx?Action=3&ModeEdit=1&DocDetailID=" & objDocData.PrefinishDocument.DocDetailList(rowAmount).DocDetailID & "&DocumentID=" & Me.hdfDocumentID.Value & "&DocumentShopID=" & Me.hdfDocumentShopID.Value & pms_url & """>" & objDocData.PrefinishDocument.DocDetailList(rowAmount).MaterialCode & "</a></td>")
+                            sbdat.Append("<td style=""text-align:left;""><a href=""PrefinishDocument.aspx?Action=3&ModeEdit=1&DocDetailID=" & objDocData.PrefinishDocument.DocDetailList(row).DocDetailID & "&DocumentID=" & Me.hdfDocumentID.Value & "&DocumentShopID=" & Me.hdfDocumentShopID.Value & pms_url & """>" & objDocData.PrefinishDocument.DocDetailList(row).MaterialCode & "</a></td>")
                         Else
-                            sbdat.Append("<td style=""text-align:left;"">" & objDocData.PrefinishDocument.DocDetailList(rowAmount).MaterialCode & "</td>")
+                            sbdat.Append("<td style=""text-align:left;"">" & objDocData.PrefinishDocument.DocDetailList(row).MaterialCode & "</td>")
                         End If
 
 
-                        sbdat.Append(" <td style=""text-align:left;"">" & objDocData.PrefinishDocument.DocDetailList(rowAmount).MaterialName & "</td>")
+                        sbdat.Append(" <td style=""text-align:left;"">" & objDocData.PrefinishDocument.DocDetailList(row).MaterialName & "</td>")
 
                         If objDocData.HasOrderAmountPrefinishDocument Then
-                            sbdat.Append("<td style=""text-align:center;"">" & objDocData.OrderAmountForPrefinishDocument.DocDetailList(rowAmount).Amount.ToString(formatObject.MaterialQtyFormat, InvC) & "</td>")
+                            sbdat.Append("<td style=""text-align:center;"">" & objDocData.OrderAmountForPrefinishDocument.DocDetailList(row).Amount.ToString(formatObject.MaterialQtyFormat, InvC) & "</td>")
                         Else
-                            sbdat.Append("<td style=""text-align:center;"">" & objDocData.PrefinishDocument.DocDetailList(rowAmount).Amount.ToString(formatObject.MaterialQtyFormat, InvC) & "</td>")
+                            sbdat.Append("<td style=""text-align:center;"">" & objDocData.PrefinishDocument.DocDetailList(row).Amount.ToString(formatObject.MaterialQtyFormat, InvC) & "</td>")
                         End If
-                        sbdat.Append("<td style=""text-align:center;"">" & objDocData.PrefinishDocument.DocDetailList(rowAmount).Amount.ToString(formatObject.MaterialQtyFormat, InvC) & "</td>")
-                        sbdat.Append("<td style=""text-align:left;"">" & objDocData.PrefinishDocument.DocDetailList(rowAmount).UnitName & "</td>")
+                        sbdat.Append("<td style=""text-align:center;"">" & objDocData.PrefinishDocument.DocDetailList(row).Amount.ToString(formatObject.MaterialQtyFormat, InvC) & "</td>")
+                        sbdat.Append("<td style=""text-align:left;"">" & objDocData.PrefinishDocument.DocDetailList(row).UnitName & "</td>")
                         sbdat.Append("<td></td>")
                         sbdat.Append("</tr>")
                     End If
@@ -663,7 +663,7 @@ Public Class Inventory_PrefinishDocument
                 lbMaterialName.Text = lst(0).MaterialName
                 lbMaterialName.ForeColor = System.Drawing.Color.Black
 
-                UnitName(docData, FocusControl.Price, tempRowIndex, lst(0).MaterialID, unitID, Request.QueryString("DocumentShopID"))
+                UnitName(docData, FocusControl.Price, editDocDetailID, lst(0).MaterialID, unitID, Request.QueryString("DocumentShopID"))
 
             End If
 
@@ -701,7 +701,7 @@ Public Class Inventory_PrefinishDocument
 
                     txtAmount.Text = lst(0).AddAmount.ToString(formatObject.MaterialQtyFormat, InvC)
 
-                    UnitName(docData, FocusControl.Code, tempRowIndex, lst(0).MaterialID, -1, Request.QueryString("DocumentShopID"))
+                    UnitName(docData, FocusControl.Code, editDocDetailID, lst(0).MaterialID, -1, Request.QueryString("DocumentShopID"))
                     If IsNumeric(txtAmount.Text) Then
                         amount = CDec(txtAmount.Text)
                     End If
@@ -1099,7 +1099,7 @@ Public Class Inventory_PrefinishDocument
         Dim row As Integer
         Dim item As ListItem
         Dim lst As New List(Of MaterialUnitForDocDetail_Data)
-        Dim dataPrice As DataTable
+        Dim dataStandardPAR As DataTable
         Dim standardPARSmallAmount As Decimal
         Dim standardAmount As Decimal = 0
         Dim selectedUnitID As Integer = 0
@@ -1110,15 +1110,15 @@ Public Class Inventory_PrefinishDocument
         lst = objInv.GetMaterialUnitNameForAddUpdateDocDetail(docData.PrefinishDocument, editDocDetailID, materialID, False, ShopID)
         If lst.Count > 0 Then
             If docData.HasOrderAmountPrefinishDocument = False Then
-                dataPrice = New DataTable
+                dataStandardPAR = New DataTable
             Else
-                dataPrice = objInv.PrefinishDocument_ListMaterialStandardPARDataTable(materialID)
+                dataStandardPAR = objInv.PrefinishDocument_ListMaterialStandardPARDataTable(materialID)
             End If
 
-            If dataPrice.Rows.Count = 0 Then
+            If dataStandardPAR.Rows.Count = 0 Then
                 standardPARSmallAmount = Decimal.Zero
             Else
-                standardPARSmallAmount = CDec(dataPrice.Rows(0)("PARSmallAmount"))
+                standardPARSmallAmount = CDec(dataStandardPAR.Rows(0)("PARSmallAmount"))
             End If
 
 
@@ -1395,7 +1395,7 @@ Public Class Inventory_PrefinishDocument
             DueDate = Nothing
         End If
         Dim note As String = txtNote.Text.Replace("'", "").Replace("=", "")
-        Dim dotID As String = txtInvoice.Text.Replace("'", "").Replace("=", "")
+        Dim refNumber As String = txtInvoice.Text.Replace("'", "").Replace("=", "")
 
         If trTransferToInv.Visible = False Then
             transferToInvID = 0
@@ -1403,7 +1403,7 @@ Public Class Inventory_PrefinishDocument
             transferToInvID = ddlToInv.SelectedValue
         End If
 
-        If objInv.PrefinishDocument_SaveDocumentDataIntoDB(docData, ddlInv.SelectedValue, transferToInvID, DocumentDate, DueDate, note, dotID, resultText) Then
+        If objInv.PrefinishDocument_SaveDocumentDataIntoDB(docData, ddlInv.SelectedValue, transferToInvID, DocumentDate, DueDate, note, refNumber, resultText) Then
             Me.hdfDocumentID.Value = docData.PrefinishDocument.DocumentID
             Me.hdfDocumentShopID.Value = docData.PrefinishDocument.DocumentShopID
             Return True
@@ -1458,8 +1458,8 @@ Public Class Inventory_PrefinishDocument
         End If
     End Function
 
-    Function CheckMaterialInSockForTransfer(ByVal docData As PrefinishDocument_Data, ByRef dtMaterialInStock As List(Of MaterialTransferAndCurrentAmount_Data)) As Boolean
-        If objInv.PrefinishDocument_CheckMaterialInStockEnoughForReduceMaterialForCreatePrefinishDocument(docData, dtMaterialInStock) Then
+    Function CheckMaterialInSockForTransfer(ByVal docData As PrefinishDocument_Data, ByRef materialInStock As List(Of MaterialTransferAndCurrentAmount_Data)) As Boolean
+        If objInv.PrefinishDocument_CheckMaterialInStockEnoughForReduceMaterialForCreatePrefinishDocument(docData, materialInStock) Then
             Return True
         Else
             Return False
@@ -1663,7 +1663,7 @@ Public Class Inventory_PrefinishDocument
         Dim document_ID As Integer = 0
         Dim documentShop_ID As Integer = 0
         Dim dt As New DataTable
-        Dim dtMaterialInStock As List(Of MaterialTransferAndCurrentAmount_Data)
+        Dim materialInStock As List(Of MaterialTransferAndCurrentAmount_Data)
         Dim strSql As String = ""
         Dim allowTranferLessZero As Integer = 2
 
@@ -1690,11 +1690,11 @@ Public Class Inventory_PrefinishDocument
             allowTranferLessZero = 2
         End Try
 
-        dtMaterialInStock = New List(Of MaterialTransferAndCurrentAmount_Data)
+        materialInStock = New List(Of MaterialTransferAndCurrentAmount_Data)
 
         If LoadNewDocument(documentShop_ID, document_ID, 0, 0, resultText) Then
             If docData.PrefinishDocument.DocDetailList.Count > 0 Then
-                If CheckMaterialInSockForTransfer(docData, dtMaterialInStock) Then
+                If CheckMaterialInSockForTransfer(docData, materialInStock) Then
                     If SaveDocument(resultText) = False Then
                         Me.msgResponse.Text = resultText
                         CheckForWorkingDocument(staffID, resultText, docData)
